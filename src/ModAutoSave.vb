@@ -8,6 +8,12 @@ Module ModAutoSave
     Friend Const c_SN As String = "YOUR-SERIAL-NUMBER"
     Friend m_ServerSN As String = ""
     ''' <summary>
+    ''' Log type that AddLog writes to 日志表.日志类型.
+    ''' </summary>
+    Public Enum AutoSaveLogRiskLevel
+        高
+    End Enum
+    ''' <summary>
     ''' While m_ServerSN is empty, each call asks the TCP remoting service at Data.Server port 8086.
     ''' The serial counts as valid only if the service returns c_SN unchanged. The answer is held in
     ''' a local variable.
