@@ -256,8 +256,8 @@ Module SqlServer
         sql = Regex.Replace(sql, "getdate\(\)", "datetime('now','localtime')", options)
         sql = Regex.Replace(sql, "convert\(\s*varchar\((\d+)\),\s*" & term & ",\s*20\s*\)", "substr($2,1,$1)", options)
         sql = Regex.Replace(sql, "dateadd\(\s*day\s*,\s*" & term & ",\s*" & term & "\)", "datetime($2,($1)||' days')", options)
-        ' A function is served in every catalog, so its catalog is dropped; a table keeps it.
-        sql = Regex.Replace(sql, "(\[[^\]]+\]\.)?dbo\.\[(\w+)\]\(", "$2(", options)
+        ' The function is served in every catalog, so its catalog is dropped; a table keeps it.
+        sql = Regex.Replace(sql, "(\[[^\]]+\]\.)?dbo\.\[(TELLEVAN_fn_GetFatherDepartments_ByCode)\]", "$2", options)
         Return Regex.Replace(sql, "(\[[^\]]+\]\.)?dbo\.", "$1", options)
     End Function
 End Module
