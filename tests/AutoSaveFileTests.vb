@@ -15,11 +15,19 @@ Public Class AutoSaveFileTests
         Sqlite("insert into PRDIFQ(IFQ02,IFQ03,IFQ04,IFQ08) values(@p0,@p1,@p2,@p3)", bh, folder, file, archived)
     End Sub
 
+    ''' <summary>
+    ''' A job in PRDIFO with the given IFO24, and one pending file of it in PRDIFQ.
+    ''' </summary>
+    Private Sub AddPendingJob(ByVal bh As String, ByVal flag As Integer)
+        Sqlite("insert into PRDIFO(IFO02,IFO24) values(@p0,@p1)", bh, flag)
+        AddFile(bh, "\\srv\jobs\" & bh & "\P01", "a.pdf", 0)
+    End Sub
+
     <Fact>
     Public Sub SetNeedSave_FlagsOnlyJobsWithPendingFiles()
         Dim target As AutoSaveFile = Archive("yes")
-        Sqlite("insert into PRDIFO(IFO02,IFO24) values(@p0,@p2),(@p1,@p3)", "B1", "B2", 0, 1)
-        AddFile("B1", "\\srv\jobs\B1\P01", "a.pdf", 0)
+        AddPendingJob("B1", 0)
+        Sqlite("insert into PRDIFO(IFO02,IFO24) values(@p0,@p1)", "B2", 1)
         ' B2's rows are archived already, or lack a folder or a file name.
         AddFile("B2", "\\srv\jobs\B2\P01", "a.pdf", 1)
         AddFile("B2", "", "a.pdf", 0)
@@ -32,8 +40,7 @@ Public Class AutoSaveFileTests
     <Fact>
     Public Sub SetNeedSave_LeavesTheJobWhenArchivingIsOff()
         Dim target As AutoSaveFile = Archive("no")
-        Sqlite("insert into PRDIFO(IFO02,IFO24) values(@p0,@p1)", "B1", 0)
-        AddFile("B1", "\\srv\jobs\B1\P01", "a.pdf", 0)
+        AddPendingJob("B1", 0)
         Assert.True(target.SetNeedSave("B1", "0", "test"))
         Assert.Equal(New Object() {0}, Column(Sqlite("select IFO24 from PRDIFO"), 0))
     End Sub
@@ -59,8 +66,7 @@ Public Class AutoSaveFileTests
     <Fact>
     Public Sub SaveFile_Manual_StopsAtTheRefusedLicence()
         Dim target As AutoSaveFile = Archive("yes")
-        Sqlite("insert into PRDIFO(IFO02,IFO24) values(@p0,@p1)", "B1", 1)
-        AddFile("B1", "\\srv\jobs\B1\P01", "a.pdf", 0)
+        AddPendingJob("B1", 1)
         Dim files As New DataTable()
         For Each name As String In {"IFQ02", "IFQ03", "IFQ04", "IFQ07"}
             files.Columns.Add(name)

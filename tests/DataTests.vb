@@ -60,7 +60,7 @@ Public Class DataTests
             Dim ex As Exception = Assert.Throws(Of Exception)(Function() form({"insert into 参数表(参数名称) values('a')", "insert into nosuchtable values(1)"}))
             Assert.EndsWith(",insert into nosuchtable values(1)", ex.Message)
         Next
-        Assert.Equal(0, Sqlite("select * from 参数表").Rows.Count)
+        Assert.Equal("0", Data.GetOneResult("select count(*) from 参数表"))
         Assert.False(Data.ExecuteNoneQueryMulti())
     End Sub
 
