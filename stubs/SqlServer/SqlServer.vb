@@ -248,7 +248,7 @@ Module SqlServer
     ''' @v=… … end batch, getdate(), convert(varchar(n), x, 20), dateadd(day, n, x),
     ''' [db].dbo.[name] and dbo.[name]. Times are text yyyy-MM-dd HH:mm:ss, as style 20 gives.
     ''' </summary>
-    Friend Function Rewrite(ByVal sql As String) As String
+    Private Function Rewrite(ByVal sql As String) As String
         Const term As String = "(\w+\([^()]*\)|[^(),]+)"
         Dim options As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
         Dim m As Match = Regex.Match(sql, "^\s*begin\s+declare\s+@(\w+)\s+\w+\s+set\s+@\1\s*=\s*(.+?)\s+(select\s.*?)\s*end\s*$", options)
