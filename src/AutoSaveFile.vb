@@ -293,7 +293,7 @@ Public Class AutoSaveFile
             MsgBox("存档失败，在上传时出现错误。" + ex.Message)
             Return False
         End Try
-        Dim filesize As Integer = 0
+        Dim filesize As Long = 0
         Try
             ' The check covers only that the file exists and has the same length as the local
             ' archive. The contents are not compared.
@@ -682,7 +682,7 @@ Public Class AutoSaveFile
             _SaveResult(bh, 0)
             Return False
         End Try
-        Dim filesize As Integer = 0
+        Dim filesize As Long = 0
         Try
             Dim oTargetFileInfo = New FileInfo(cdPath_Path + "\" + filezip_name)
             If Not oTargetFileInfo.Exists Then

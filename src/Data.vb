@@ -190,7 +190,7 @@ Public Class Data
             cmd.Transaction.Commit()
             b = True
         Catch e As Exception
-            cmd.Transaction.Rollback()
+            If cmd.Transaction IsNot Nothing Then cmd.Transaction.Rollback()
             Throw New Exception(e.Message & "," & ConnectionString & "," & cmd.CommandText)
         Finally
             If conn.State = ConnectionState.Open Then conn.Close()
@@ -218,7 +218,7 @@ Public Class Data
             cmd.Transaction.Commit()
             b = True
         Catch e As Exception
-            cmd.Transaction.Rollback()
+            If cmd.Transaction IsNot Nothing Then cmd.Transaction.Rollback()
             Throw New Exception(e.Message & "," & ConnectionString & "," & cmd.CommandText)
         Finally
             If conn.State = ConnectionState.Open Then conn.Close()
@@ -247,7 +247,7 @@ Public Class Data
                 cmd.Transaction.Commit()
                 b = True
             Catch e As Exception
-                cmd.Transaction.Rollback()
+                If cmd.Transaction IsNot Nothing Then cmd.Transaction.Rollback()
                 Throw New Exception(e.Message & "," & ConnectionString & "," & cmd.CommandText)
             Finally
                 If conn.State = ConnectionState.Open Then conn.Close()
@@ -275,10 +275,11 @@ Public Class Data
         myProcess.StandardInput.WriteLine(commandText)
         ' The exit command ends the shell so both ReadToEnd calls reach end of stream.
         myProcess.StandardInput.WriteLine("exit")
-        ' Standard output is read so the shell is not left waiting to write it, then it is
-        ' discarded.
+        ' Standard error is read while standard output is, so the shell is left waiting to write
+        ' neither. Standard output is then discarded.
+        Dim errTask As System.Threading.Tasks.Task(Of String) = myProcess.StandardError.ReadToEndAsync()
         Dim output As String = myProcess.StandardOutput.ReadToEnd()
-        Dim errstr As String = myProcess.StandardError.ReadToEnd()
+        Dim errstr As String = errTask.Result
         myProcess.Close()
         Return errstr
     End Function

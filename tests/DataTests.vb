@@ -4,6 +4,10 @@ Public Class DataTests
     Public Sub SendCMD_ReturnsOnlyStandardError()
         Assert.Equal("", Data.SendCMD("net use ""\\127.0.0.1"" /delete /yes "))
         Assert.Contains("'nosuchcommand' is not recognized as an internal or external command", Data.SendCMD("nosuchcommand /x"))
+        ' More standard error than a pipe holds.
+        Dim flood As Task(Of String) = Task.Run(Function() Data.SendCMD(String.Join(vbCrLf, Enumerable.Repeat("nosuchcommand", 1000))))
+        Assert.True(flood.Wait(30000), "SendCMD hangs")
+        Assert.Equal(1001, flood.Result.Split({"'nosuchcommand' is not recognized"}, StringSplitOptions.None).Length)
     End Sub
 
     <Fact>
@@ -62,6 +66,13 @@ Public Class DataTests
         Next
         Assert.Equal("0", Data.GetOneResult("select count(*) from 参数表"))
         Assert.False(Data.ExecuteNoneQueryMulti())
+        ' The server can't be reached: the connection's own error is reported.
+        Data.Server = "127.0.0.1,1"
+        Data.Timeout = 1
+        For Each form As Func(Of String(), Boolean) In MultiForms()
+            Dim ex As Exception = Assert.Throws(Of Exception)(Function() form({"insert into 参数表(参数名称) values('a')"}))
+            Assert.EndsWith("," & Data.ConnectionString & ",", ex.Message)
+        Next
     End Sub
 
     <Fact>
