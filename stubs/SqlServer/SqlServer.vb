@@ -21,6 +21,7 @@ Module SqlServer
         Directory.CreateDirectory(dataFolder)
         schema = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "AutoSaveFiles.sql"))
         SqliteFunction.RegisterFunction(GetType(FatherDepartments))
+        OpenCatalog("人事管理").Dispose()
         Dim port As Integer = If(args.Length > 1, Integer.Parse(args(1)), 1433)
         Dim listener As New TcpListener(IPAddress.Loopback, port)
         listener.Start()
@@ -66,7 +67,6 @@ Module SqlServer
                     Case &H10 ' LOGIN7: the catalog is at the offset and length pair at byte 68
                         Dim catalog As String = Encoding.Unicode.GetString(message, BitConverter.ToUInt16(message, 68), 2 * BitConverter.ToUInt16(message, 70))
                         conn = OpenCatalog(catalog)
-                        OpenCatalog("人事管理").Dispose()
                         Execute(conn, "ATTACH DATABASE '" & Path.Combine(dataFolder, "人事管理.db").Replace("'", "''") & "' AS [人事管理]")
                         Send(stream, LoginAck())
                     Case &H1 ' SQL batch after its ALL_HEADERS
