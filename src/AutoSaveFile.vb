@@ -218,7 +218,7 @@ Public Class AutoSaveFile
             Return False
         End Try
         Dim gongxubh As String
-        Dim tempFilePath As String, sourceFilePath As String, sourceFileName As String, tempFilePath_Folder As String, newFileFolderNamePath As String, fgyy As String, gxbh As String
+        Dim tempFilePath As String, sourceFilePath As String, sourceFileName As String, tempFilePath_Folder As String, newFileFolderNamePath As String, czzname As String
         Dim oSubDir As String()
         Dim subDirCount As Integer
         Dim i As Integer
@@ -227,7 +227,7 @@ Public Class AutoSaveFile
             For i = 0 To ltb
                 newFileFolderNamePath = temp_oDataTable.Rows(i).Item("IFQ03")
                 sourceFileName = temp_oDataTable.Rows(i).Item("IFQ04")
-                fgyy = temp_oDataTable.Rows(i).Item("IFQ07")
+                czzname = temp_oDataTable.Rows(i).Item("IFQ07")
                 oSubDir = newFileFolderNamePath.Split("\")
                 subDirCount = oSubDir.Length
                 ' The last segment of IFQ03 names the per-step subfolder. For example,
@@ -604,7 +604,7 @@ Public Class AutoSaveFile
             Return False
         End Try
         Dim gongxubh As String
-        Dim tempFilePath As String, sourceFilePath As String, sourceFileName As String, tempFilePath_Folder As String, newFileFolderNamePath As String, fgyy As String, gxbh As String
+        Dim tempFilePath As String, sourceFilePath As String, sourceFileName As String, tempFilePath_Folder As String, newFileFolderNamePath As String, czz As String, czzname As String
         Dim oSubDir As String()
         Dim subDirCount As Integer
         Dim i As Integer
@@ -613,22 +613,19 @@ Public Class AutoSaveFile
             For i = 0 To ltb
                 newFileFolderNamePath = temp_oDataTable.Rows(i).Item("IFQ03")
                 sourceFileName = temp_oDataTable.Rows(i).Item("IFQ04")
-                fgyy = temp_oDataTable.Rows(i).Item("IFQ06")
-                gxbh = temp_oDataTable.Rows(i).Item("IFQ07")
+                czz = temp_oDataTable.Rows(i).Item("IFQ06")
+                czzname = temp_oDataTable.Rows(i).Item("IFQ07")
                 oSubDir = newFileFolderNamePath.Split("\")
                 subDirCount = oSubDir.Length
                 gongxubh = oSubDir(subDirCount - 1)
                 If Directory.Exists(newFileFolderNamePath) = False Then
-                    ' The arguments map by position to jitiao(gongxu, bh, kh, pming, czz, czzname,
-                    ' fgyy, ...). IFQ06 therefore goes to czz, IFQ07 to czzname, and the message
-                    ' text lands in the parameter named fgyy.
-                    jitiao(gongxubh, bh, khmc, pm, fgyy, gxbh, "自动存档时未找到源文件路径：" + newFileFolderNamePath, "0", "自动存档")
+                    jitiao(gongxubh, bh, khmc, pm, czz, czzname, "自动存档时未找到源文件路径：" + newFileFolderNamePath, "0", "自动存档")
                     ModAutoSave.AddLog(czmkmc, personcode, personname, ModAutoSave.AutoSaveLogRiskLevel.高, "版号:" + bh + ",自动存档失败。未找到源文件路径：" + newFileFolderNamePath, bh)
                     _SaveResult(bh, 0)
                     Return False
                 End If
                 If Not System.IO.File.Exists(newFileFolderNamePath + "\" + sourceFileName) Then
-                    jitiao(gongxubh, bh, khmc, pm, fgyy, gxbh, "自动存档时未找到源文件：" + newFileFolderNamePath + "\" + sourceFileName, "0", "自动存档")
+                    jitiao(gongxubh, bh, khmc, pm, czz, czzname, "自动存档时未找到源文件：" + newFileFolderNamePath + "\" + sourceFileName, "0", "自动存档")
                     ModAutoSave.AddLog(czmkmc, personcode, personname, ModAutoSave.AutoSaveLogRiskLevel.高, "版号:" + bh + ",自动存档失败。未找到源文件：" + newFileFolderNamePath + "\" + sourceFileName, bh)
                     _SaveResult(bh, 0)
                     Return False
