@@ -113,7 +113,7 @@ Public Class AutoSaveFile
             MsgBox("存档失败，没有设置存档路径。")
             Return False
         End If
-        Dim cdPath As String(), cdPath_Domain As String
+        Dim cdPath As String()
         ' The setting must hold three '|'-separated fields: path, user and password. The user and
         ' password are used only when the path is a UNC path starting with "\\".
         cdPath = sql.Split("|")
@@ -147,7 +147,7 @@ Public Class AutoSaveFile
             MsgBox("存档失败，没有设置制作部路径。")
             Return False
         End If
-        Dim zzbPath As String(), zzbPath_Domain As String
+        Dim zzbPath As String()
         zzbPath = sql.Split("|")
         Dim zzbPath_Path As String = zzbPath(0)
         Dim zzbPath_User As String = zzbPath(1)
@@ -173,7 +173,7 @@ Public Class AutoSaveFile
             MsgBox("存档失败，没有设置拼版路径。")
             Return False
         End If
-        Dim pbPath As String(), pbPath_Domain As String
+        Dim pbPath As String()
         pbPath = sql.Split("|")
         Dim pbPath_Path As String = pbPath(0)
         Dim pbPath_User As String = pbPath(1)
@@ -494,7 +494,7 @@ Public Class AutoSaveFile
             _SaveResult(bh, 0)
             Return False
         End If
-        Dim cdPath As String(), cdPath_Domain As String
+        Dim cdPath As String()
         cdPath = sql.Split("|")
         Dim cdPath_Path As String = cdPath(0)
         Dim cdPath_User As String = cdPath(1)
@@ -529,7 +529,7 @@ Public Class AutoSaveFile
             _SaveResult(bh, 0)
             Return False
         End If
-        Dim zzbPath As String(), zzbPath_Domain As String
+        Dim zzbPath As String()
         zzbPath = sql.Split("|")
         Dim zzbPath_Path As String = zzbPath(0)
         Dim zzbPath_User As String = zzbPath(1)
@@ -559,7 +559,7 @@ Public Class AutoSaveFile
             _SaveResult(bh, 0)
             Return False
         End If
-        Dim pbPath As String(), pbPath_Domain As String
+        Dim pbPath As String()
         pbPath = sql.Split("|")
         Dim pbPath_Path As String = pbPath(0)
         Dim pbPath_User As String = pbPath(1)
