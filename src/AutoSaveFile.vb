@@ -25,7 +25,7 @@ Public Class AutoSaveFile
         Data.Timeout = db_timeout
         ModAutoSave.m_ServerSN = p_SN
     End Sub
-    Private ReadOnly Property _IsUse As Object
+    Private ReadOnly Property _IsUse As Boolean
         Get
             ' True only when the parameter value is exactly "yes". Any other value, including an
             ' empty one, disables archiving.
@@ -429,7 +429,7 @@ Public Class AutoSaveFile
         ' Picks jobs whose IFO10 falls within the last 30 days, that are flagged by SetNeedSave
         ' (IFO24=1) and that have no result yet (IFO22 is null), oldest IFO10 first. A success
         ' sets IFO22 to 1 and a failure sets it to 0, so each job is tried once.
-        Dim sql As Object = "begin declare @beginday datetime set @beginday=dateadd(day,-30, getdate()) select [IFO02] from [PRDIFO] where [IFO10]>=@beginday and [IFO24]=1 and [IFO22] is null order by [IFO10] end"
+        Dim sql As String = "begin declare @beginday datetime set @beginday=dateadd(day,-30, getdate()) select [IFO02] from [PRDIFO] where [IFO10]>=@beginday and [IFO24]=1 and [IFO22] is null order by [IFO10] end"
         Dim temp_oDataTable As DataTable = Nothing
         Try
             temp_oDataTable = Data.GetDataTable(sql)
