@@ -619,13 +619,13 @@ Public Class AutoSaveFile
                 subDirCount = oSubDir.Length
                 gongxubh = oSubDir(subDirCount - 1)
                 If Directory.Exists(newFileFolderNamePath) = False Then
-                    jitiao(gongxubh, bh, khmc, pm, czz, czzname, "自动存档时未找到源文件路径：" + newFileFolderNamePath, "0", "自动存档")
+                    jitiao(gongxubh, bh, khmc, pm, czz, czzname, "自动存档时未找到源文件路径：" + newFileFolderNamePath, personcode, personname)
                     ModAutoSave.AddLog(czmkmc, personcode, personname, ModAutoSave.AutoSaveLogRiskLevel.高, "版号:" + bh + ",自动存档失败。未找到源文件路径：" + newFileFolderNamePath, bh)
                     _SaveResult(bh, 0)
                     Return False
                 End If
                 If Not System.IO.File.Exists(newFileFolderNamePath + "\" + sourceFileName) Then
-                    jitiao(gongxubh, bh, khmc, pm, czz, czzname, "自动存档时未找到源文件：" + newFileFolderNamePath + "\" + sourceFileName, "0", "自动存档")
+                    jitiao(gongxubh, bh, khmc, pm, czz, czzname, "自动存档时未找到源文件：" + newFileFolderNamePath + "\" + sourceFileName, personcode, personname)
                     ModAutoSave.AddLog(czmkmc, personcode, personname, ModAutoSave.AutoSaveLogRiskLevel.高, "版号:" + bh + ",自动存档失败。未找到源文件：" + newFileFolderNamePath + "\" + sourceFileName, bh)
                     _SaveResult(bh, 0)
                     Return False
