@@ -97,13 +97,12 @@ Public Class AutoSaveFile
             MsgBox("不能使用未经授权的程序，请检查服务器加密狗或者与软件公司联系。")
             Return False
         End If
-        Dim temp_oDataTable As DataTable = dt
         ' An empty or missing file list counts as success with nothing archived. This is checked
         ' after the licence check, so an unlicensed host still fails first.
-        If temp_oDataTable Is Nothing Then
+        If dt Is Nothing Then
             Return True
         End If
-        If temp_oDataTable.Rows.Count = 0 Then
+        If dt.Rows.Count = 0 Then
             Return True
         End If
         Dim sql As String
@@ -222,12 +221,12 @@ Public Class AutoSaveFile
         Dim oSubDir As String()
         Dim subDirCount As Integer
         Dim i As Integer
-        Dim ltb As Integer = temp_oDataTable.Rows.Count - 1
+        Dim ltb As Integer = dt.Rows.Count - 1
         Try
             For i = 0 To ltb
-                newFileFolderNamePath = temp_oDataTable.Rows(i).Item("IFQ03")
-                sourceFileName = temp_oDataTable.Rows(i).Item("IFQ04")
-                czzname = temp_oDataTable.Rows(i).Item("IFQ07")
+                newFileFolderNamePath = dt.Rows(i).Item("IFQ03")
+                sourceFileName = dt.Rows(i).Item("IFQ04")
+                czzname = dt.Rows(i).Item("IFQ07")
                 oSubDir = newFileFolderNamePath.Split("\")
                 subDirCount = oSubDir.Length
                 ' The last segment of IFQ03 names the per-step subfolder. For example,
@@ -377,7 +376,7 @@ Public Class AutoSaveFile
         Dim tem_lastIndex As Integer
         Try
             For i = 0 To ltb
-                tem_path = temp_oDataTable.Rows(i).Item("IFQ03")
+                tem_path = dt.Rows(i).Item("IFQ03")
                 If tem_path <> "" Then
                     tem_lastIndex = tem_path.LastIndexOf("\")
                     If tem_lastIndex > 0 Then
