@@ -53,7 +53,7 @@ Module ModAutoSave
         a = Convert.ToDateTime(Data.GetOneResult("select getdate()"))
         Return a
     End Function
-    Public Sub AddLog(ByVal cDept As String, ByVal personcoce As String, ByVal personname As String, ByVal iLogType As Integer, ByVal sLog As String, ByVal cTarget As String)
+    Public Sub AddLog(ByVal cDept As String, ByVal personcode As String, ByVal personname As String, ByVal iLogType As Integer, ByVal sLog As String, ByVal cTarget As String)
         Dim sql As String
         Try
             Dim str_host As String = GetHostName()
@@ -62,7 +62,7 @@ Module ModAutoSave
             ' Style 20 stores the date as text "yyyy-mm-dd hh:mi:ss". The IP is the first resolved
             ' address of the host.
             sql = "insert into 日志表(日期,部门,人员编号,人员,日志类型,日志,ip地址,操作对像) values(convert(varchar(19), getdate(), 20),'" _
-                   & Replace(cDept, "'", "''") & "','" & Replace(personcoce, "'", "''") & "','" & Replace(personname, "'", "''") & "'," & iLogType.ToString() & ",'" & sLog.Replace("'", "''") & "','" & ip_ & "','" & Replace(cTarget, "'", "''") & "')"
+                   & Replace(cDept, "'", "''") & "','" & Replace(personcode, "'", "''") & "','" & Replace(personname, "'", "''") & "'," & iLogType.ToString() & ",'" & sLog.Replace("'", "''") & "','" & ip_ & "','" & Replace(cTarget, "'", "''") & "')"
             Data.ExecuteNoneQuery(sql)
         Catch ex As Exception
 
