@@ -79,8 +79,7 @@ Module ModAutoSave
 #Region "关闭网络共享"
     Public Function DeleteNetUse(ByVal sDir As String) As Boolean
         Try
-            Dim sOldIpAddress As String = sDir
-            If sDir.EndsWith("\") Then sDir = sOldIpAddress.Substring(0, sDir.Length - 1)
+            If sDir.EndsWith("\") Then sDir = sDir.Substring(0, sDir.Length - 1)
             ' Also deletes each parent path. For \\srv\a\b it deletes \\srv\a\b, then \\srv\a,
             ' then \\srv, and stops once the last backslash is at index 2 or lower. The output of
             ' net use is ignored.
