@@ -278,7 +278,7 @@ Public Class Data
         ' Standard error is read while standard output is, so the shell is left waiting to write
         ' neither. Standard output is then discarded.
         Dim errTask As System.Threading.Tasks.Task(Of String) = myProcess.StandardError.ReadToEndAsync()
-        Dim output As String = myProcess.StandardOutput.ReadToEnd()
+        myProcess.StandardOutput.ReadToEnd()
         Dim errstr As String = errTask.Result
         myProcess.Close()
         Return errstr
