@@ -451,7 +451,6 @@ Public Class AutoSaveFile
             End Try
 
         Next
-        Exit Sub
     End Sub
     ''' <summary>
     ''' Runs one job for SaveFile_Auto. Any failure after the file list is read is logged and
